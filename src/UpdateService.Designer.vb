@@ -1,0 +1,37 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class UpdateService
+    Inherits System.ServiceProcess.ServiceBase
+
+    'UserService 重写 Dispose，以清理组件列表。
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    ' 进程的主入口点
+    <MTAThread()> _
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Shared Sub Main()
+        Dim ServicesToRun() As System.ServiceProcess.ServiceBase = New System.ServiceProcess.ServiceBase() {New UpdateService}
+        System.ServiceProcess.ServiceBase.Run(ServicesToRun)
+    End Sub
+
+    ' Windows 窗体设计器所必需的。
+    Private components As System.ComponentModel.IContainer
+
+    ' 注意: 以下过程是 Windows 窗体设计器所必需的
+    ' 可以使用 Windows 窗体设计器修改它。  
+    ' 不要使用代码编辑器修改它。
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container()
+        Me.ServiceName = "Service1"
+    End Sub
+
+End Class
