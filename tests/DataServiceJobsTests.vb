@@ -8,9 +8,7 @@ Public Class DataServiceJobsTests
 
     <Fact>
     Public Sub InstallsTheLatestPackageWhenTheServiceIsMissing()
-        Publish("1.0.1.0")
-        Dim svc As UpdateService = StartBehindLicense()
-        Invoke(svc, "DetectionService")
+        StartWithDataService("1.0.1.0")
 
         Assert.Equal(WinService.ServiceStatusEnum.Started, WinService.ServicesStatus(Name))
         Assert.Equal(ExePath("1.0.1.0"), Path.GetFullPath(UtsRegistry.DataServiceFilePath))
@@ -44,9 +42,7 @@ Public Class DataServiceJobsTests
 
     <Fact>
     Public Sub StartsAStoppedServiceAndUnpacksItAgainAfterThreeFailedStarts()
-        Publish("1.0.1.0")
-        Dim svc As UpdateService = StartBehindLicense()
-        Invoke(svc, "DetectionService")
+        Dim svc As UpdateService = StartWithDataService("1.0.1.0")
         Assert.True(WinService.StopService(Name))
         Assert.True(WaitUntil(Function() WinService.ServicesStatus(Name) = WinService.ServiceStatusEnum.Stopped, 15))
         Invoke(svc, "DetectionService")
@@ -65,9 +61,7 @@ Public Class DataServiceJobsTests
 
     <Fact>
     Public Sub RestartsARunningServiceThatIsOffline()
-        Publish("1.0.1.0")
-        Dim svc As UpdateService = StartBehindLicense()
-        Invoke(svc, "DetectionService")
+        Dim svc As UpdateService = StartWithDataService("1.0.1.0")
         SetField(svc, "_dsOnline", 0)
         Invoke(svc, "DetectionService")
 
@@ -77,9 +71,7 @@ Public Class DataServiceJobsTests
 
     <Fact>
     Public Sub UpgradesToTheNewPublishedVersionWhichTheHeartbeatConfirms()
-        Publish("1.0.1.0")
-        Dim svc As UpdateService = StartBehindLicense()
-        Invoke(svc, "DetectionService")
+        Dim svc As UpdateService = StartWithDataService("1.0.1.0")
         Assert.True(WaitUntil(Function() Heartbeat(svc) = "1.0.1.0", 10))
 
         Publish("1.0.2.0")
@@ -109,8 +101,7 @@ Public Class DataServiceJobsTests
         Assert.Throws(Of Exception)(Function() WinService.TestingServicesStatus("NoSuchService"))
         Assert.Equal("已启动", WinService.GetEnumDescription(WinService.ServiceStatusEnum.Started))
 
-        Publish("1.0.1.0")
-        Invoke(StartBehindLicense(), "DetectionService")
+        StartWithDataService("1.0.1.0")
         Assert.True(WinService.TestingServicesStatus(Name))
         Assert.True(WinService.StopService(Name))
         Assert.True(WaitUntil(Function() Not WinService.TestingServicesStatus(Name), 15))

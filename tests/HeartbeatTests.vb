@@ -4,9 +4,7 @@ Public Class HeartbeatTests
 
     <Fact>
     Public Sub HeartbeatRecordsTheRunningDataServicesVersionAndMarksItOnline()
-        Publish("1.0.1.0")
-        Dim svc As UpdateService = StartBehindLicense()
-        Invoke(svc, "DetectionService")
+        Dim svc As UpdateService = StartWithDataService("1.0.1.0")
         SetField(svc, "_dsOnline", 0)
 
         Assert.True(WaitUntil(Function() Heartbeat(svc) = "1.0.1.0", 10))

@@ -88,6 +88,14 @@ Public MustInherit Class DataServiceTest
         RemoveDataService()
     End Sub
 
+    ''' <summary>Publishes the version, then lets DetectionService install the missing data service from it.</summary>
+    Protected Shared Function StartWithDataService(version As String) As UpdateService
+        Publish(version)
+        Dim svc As UpdateService = StartBehindLicense()
+        Invoke(svc, "DetectionService")
+        Return svc
+    End Function
+
     ''' <summary>One heartbeat as KeepServiceConnect sends it; gives the version it recorded.</summary>
     Protected Shared Function Heartbeat(svc As UpdateService) As String
         If CBool(Invoke(svc, "InitTcpClient")) Then Invoke(svc, "GetServiceLocalVersion")
