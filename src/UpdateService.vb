@@ -158,12 +158,12 @@ Public Class UpdateService
         While _serviceRunning
             Dim sql As New StringBuilder
             sql.Append(String.Format("update `{0}`.`{1}` set ", UtsDb.RemotePublicDb, DataServiceListTable.TableName))
-            sql.Append(String.Format("`{0}` = '{1}' ", DataServiceListTable.ColNames.DsVersion, _usVersion))
+            sql.Append(String.Format("`{0}` = '{1}' ", DataServiceListTable.ColNames.DsVersion, _dsVersion))
             sql.Append(String.Format(",`{0}` = {1} ", DataServiceListTable.ColNames.DsOnline, _dsOnline))
             sql.Append(String.Format(",`{0}` =  current_timestamp() ", DataServiceListTable.ColNames.LastUpdateTime))
-            If Not String.IsNullOrEmpty(_usErrMsg) Then
-                sql.Append(String.Format(",`{0}` = '{1}' ", DataServiceListTable.ColNames.DsErrMsg, _usErrMsg))
-                _usErrMsg = String.Empty
+            Dim errMsg As String = _usErrMsg
+            If Not String.IsNullOrEmpty(errMsg) Then
+                sql.Append(String.Format(",`{0}` = '{1}' ", DataServiceListTable.ColNames.DsErrMsg, errMsg))
             End If
             sql.Append(String.Format("where `{0}` = {1}", DataServiceListTable.ColNames.DsIndex, _dsIndex))
 
@@ -172,6 +172,8 @@ Public Class UpdateService
                     dbExe.Open()
 
                     dbExe.ExecuteNonQuery(sql.ToString())
+                    '写入成功后才清除错误信息,期间另一线程写入的新信息保留
+                    System.Threading.Interlocked.CompareExchange(Of String)(_usErrMsg, String.Empty, errMsg)
                     dbExe.Close()
                 End Using
             Catch ex As Exception

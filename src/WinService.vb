@@ -98,16 +98,17 @@ Public Class WinService
                 ' can't be queried reports Exists.
                 Dim status As ServiceStatusEnum = ServiceStatusEnum.Exists
                 Try
-                    Dim service As New ServiceController(serviceName)
-                    If service.Status = ServiceControllerStatus.Running Then
-                        status = ServiceStatusEnum.[Started]
-                    ElseIf service.Status = ServiceControllerStatus.StartPending OrElse service.Status = ServiceControllerStatus.ContinuePending Then
-                        status = ServiceStatusEnum.StartPending
-                    ElseIf service.Status = ServiceControllerStatus.StopPending OrElse service.Status = ServiceControllerStatus.PausePending Then
-                        status = ServiceStatusEnum.StopPending
-                    Else
-                        status = ServiceStatusEnum.Stopped
-                    End If
+                    Using service As New ServiceController(serviceName)
+                        If service.Status = ServiceControllerStatus.Running Then
+                            status = ServiceStatusEnum.[Started]
+                        ElseIf service.Status = ServiceControllerStatus.StartPending OrElse service.Status = ServiceControllerStatus.ContinuePending Then
+                            status = ServiceStatusEnum.StartPending
+                        ElseIf service.Status = ServiceControllerStatus.StopPending OrElse service.Status = ServiceControllerStatus.PausePending Then
+                            status = ServiceStatusEnum.StopPending
+                        Else
+                            status = ServiceStatusEnum.Stopped
+                        End If
+                    End Using
                 Catch ex As Exception
                     ApplicationLog.WriteErrorLog(String.Format("ServicesStatus Error:{0}", ex.Message))
                 End Try
@@ -196,16 +197,17 @@ Public Class WinService
     ''' <param name="serviceName"></param>
     ''' <returns></returns>
     Public Shared Function TestingServicesStatus(serviceName As String) As Boolean
-        Dim sc As New ServiceController(serviceName)
-        Try
-            ' True for any state other than Stopped, so Paused and the pending states also count
-            ' as true. A missing service makes Status throw.
-            Return sc.Status <> ServiceControllerStatus.Stopped
-        Catch ex As Exception
-            ' Only the message is carried over into a plain Exception, so callers can't tell the
-            ' original exception type.
-            Throw New Exception(ex.Message)
-        End Try
+        Using sc As New ServiceController(serviceName)
+            Try
+                ' True for any state other than Stopped, so Paused and the pending states also count
+                ' as true. A missing service makes Status throw.
+                Return sc.Status <> ServiceControllerStatus.Stopped
+            Catch ex As Exception
+                ' Only the message is carried over into a plain Exception, so callers can't tell the
+                ' original exception type.
+                Throw New Exception(ex.Message)
+            End Try
+        End Using
     End Function
 
     ''' <summary>
@@ -266,8 +268,11 @@ Public Class WinService
                 If Not (sc.Status <> ServiceControllerStatus.Running AndAlso sc.Status <> ServiceControllerStatus.StartPending) OrElse sc.Status = ServiceControllerStatus.ContinuePending Then
                     sc.[Stop]()
                     ' Status is only updated by Refresh, so the loop refreshes and checks again
-                    ' every 20 ms until the service leaves Running and StopPending.
+                    ' every 20 ms until the service leaves Running and StopPending, or gives up
+                    ' after 30 s.
+                    Dim stopDeadline As DateTime = DateTime.Now.AddSeconds(30)
                     While sc.Status = ServiceControllerStatus.Running OrElse sc.Status = ServiceControllerStatus.StopPending
+                        If DateTime.Now > stopDeadline Then Throw New System.TimeoutException($"Service {serviceName} did not stop within 30 s.")
                         sc.Refresh()
                         Thread.Sleep(20)
                     End While

@@ -110,4 +110,19 @@ Public Class DataServiceJobsTests
         WinService.UnInstallService(UtsRegistry.DataServiceFilePath, Nothing)
         Assert.False(WinService.ServicesExists(Name))
     End Sub
+
+    <Fact>
+    Public Sub RestartGivesUpOnAServiceThatNeverFinishesStopping()
+        StartWithDataService("1.0.1.0")
+        ' A hung service: stopped with SIGSTOP, its process lives on and never acts on the SIGTERM that Stop sends.
+        Dim pid As String = File.ReadAllText(Path.Combine(Path.GetTempPath(), Name & ".lock")).Trim()
+        Process.Start("kill", $"-STOP {pid}").WaitForExit()
+        Try
+            Dim restart As Tasks.Task(Of Boolean) = Tasks.Task.Run(Function() WinService.RestartService(Name))
+            Assert.True(restart.Wait(TimeSpan.FromSeconds(60)))
+            Assert.False(restart.Result)
+        Finally
+            Process.Start("kill", $"-CONT {pid}").WaitForExit()
+        End Try
+    End Sub
 End Class

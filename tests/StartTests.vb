@@ -54,6 +54,7 @@ Public Class StartTests
         Dim svc As UpdateService = StartBehindLicense()
         Const RowSql As String = "select concat_ws('|', DsVersion, DsOnline, DsErrMsg) from uts_public.DataServiceList where DsIndex = @p0 and LastUpdateTime is not null"
         QueryScalar("update uts_public.DataServiceList set DsVersion = null, DsOnline = 0, LastUpdateTime = null, DsErrMsg = null where DsIndex = @p0", UtsRegistry.DataServiceIndex)
+        SetField(svc, "_dsVersion", "1.0.1.0")
         SetField(svc, "_usErrMsg", "DataService  unable upgrade")
         SetField(svc, "_serviceRunning", True)
 
@@ -62,7 +63,7 @@ Public Class StartTests
         Assert.True(WaitUntil(Function() QueryScalar(RowSql, UtsRegistry.DataServiceIndex) IsNot Nothing, 10))
         SetField(svc, "_serviceRunning", False)
 
-        Assert.Equal($"{GetField(svc, "_usVersion")}|1|DataService  unable upgrade", QueryScalar(RowSql, UtsRegistry.DataServiceIndex))
-        Assert.Equal("", GetField(svc, "_usErrMsg"))
+        Assert.Equal("1.0.1.0|1|DataService  unable upgrade", QueryScalar(RowSql, UtsRegistry.DataServiceIndex))
+        Assert.True(WaitUntil(Function() CStr(GetField(svc, "_usErrMsg")) = "", 5))
     End Sub
 End Class
