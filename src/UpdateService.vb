@@ -41,7 +41,7 @@ Public Class UpdateService
     Private _startServiceFailCount As Integer = 0
     Private ReadOnly _startServiceFailMaxCount As Integer = 3
     Private _upgradeServiceFailCount As Integer = 0
-    Private ReadOnly _upgradeerviceFailMaxCount As Integer = 3
+    Private ReadOnly _upgradeServiceFailMaxCount As Integer = 3
     Private _serviceHeartBeatFailCount As Integer = 0
     Private ReadOnly _serviceHeartBeatFailMaxCount As Integer = 30
 
@@ -196,9 +196,9 @@ Public Class UpdateService
                 Call ApplicationLog.WriteErrorLog(String.Format("DetectionService Error:{0}", ex.Message))
             End Try
 
-            Dim timerCheckNxST As DateTime = Now
+            Dim waitStartTime As DateTime = Now
             _waitCheckService = True
-            While (Now - timerCheckNxST).TotalMilliseconds < period
+            While (Now - waitStartTime).TotalMilliseconds < period
                 If _waitCheckService = False Then
                     Exit While
                 End If
@@ -363,7 +363,7 @@ Public Class UpdateService
     Private Sub UpdateUpgradeFailCount()
         _upgradeServiceFailCount += 1
         Call ApplicationLog.WriteErrorLog(String.Format("Upgrade DataService Error,Count：{0}", _upgradeServiceFailCount))
-        If _upgradeServiceFailCount >= _upgradeerviceFailMaxCount Then
+        If _upgradeServiceFailCount >= _upgradeServiceFailMaxCount Then
             _upgradeServiceFailCount = 0
             _usErrMsg = "DataService  unable upgrade"
             Call ApplicationLog.WriteErrorLog($"DataService  unable upgrade")

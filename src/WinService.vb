@@ -75,9 +75,9 @@ Public Class WinService
     ''' <returns></returns>
     Public Shared Function ServicesExists(serviceName As String) As Boolean
         ' Matches on ServiceName only, so passing a display name gives False.
-        Dim servicelist As ServiceController() = ServiceController.GetServices()
-        For Each mScontroller As ServiceController In servicelist
-            If mScontroller.ServiceName = serviceName Then
+        Dim serviceList As ServiceController() = ServiceController.GetServices()
+        For Each controller As ServiceController In serviceList
+            If controller.ServiceName = serviceName Then
                 Return True
             End If
         Next
