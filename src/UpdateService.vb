@@ -86,11 +86,11 @@ Public Class UpdateService
 
         Call ApplicationLog.WriteTraceLog("Start Monitor!")
 
-        System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf KeepServiceConnect))
+        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf KeepServiceConnect)
 
-        System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf UpdateMonitor))
+        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf UpdateMonitor)
 
-        System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf UpdateServiceInfo))
+        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf UpdateServiceInfo)
     End Sub
 
     Protected Overrides Sub OnStop()
@@ -151,9 +151,7 @@ Public Class UpdateService
     End Sub
 
     Private Sub UpdateServiceInfo(ByVal obj As Object)
-        Dim period As New Integer
-        period = 60000
-
+        Dim period As Integer = 60000
 
         While _serviceRunning
             Dim sql As New StringBuilder
@@ -185,9 +183,7 @@ Public Class UpdateService
     End Sub
 
     Private Sub UpdateMonitor(ByVal obj As Object)
-        Dim period As New Integer
-        period = 300000
-
+        Dim period As Integer = 300000
 
         While _serviceRunning
             Try
@@ -236,8 +232,7 @@ Public Class UpdateService
 
         Call ResetStartServiceFailCount()
 
-        Dim upgradeResult As Boolean = UpgradeDataService()
-        If upgradeResult Then
+        If UpgradeDataService() Then
             Call InstallDataService()
             Return
         End If
@@ -297,7 +292,7 @@ Public Class UpdateService
                 dbExe.Open()
 
                 '查找服务的最新版本号
-                Dim tblNames As String = $"{DbTableModel.Manage.SwUpdateTable.TableName}"
+                Dim tblNames As String = DbTableModel.Manage.SwUpdateTable.TableName
                 Dim colNames As New List(Of String) From {$"{DbTableModel.Manage.SwUpdateTable.ColNamesEnum.LastVersion}",
                                                         $"{DbTableModel.Manage.SwUpdateTable.ColNamesEnum.PackageMd5}",
                                                         $"{DbTableModel.Manage.SwUpdateTable.ColNamesEnum.PackageName}"
@@ -366,7 +361,7 @@ Public Class UpdateService
         If _upgradeServiceFailCount >= _upgradeServiceFailMaxCount Then
             _upgradeServiceFailCount = 0
             _usErrMsg = "DataService  unable upgrade"
-            Call ApplicationLog.WriteErrorLog($"DataService  unable upgrade")
+            Call ApplicationLog.WriteErrorLog("DataService  unable upgrade")
         End If
     End Sub
 
@@ -575,7 +570,7 @@ Public Class UpdateService
         Return True
     End Function
 
-    Private Overloads Function CheckReplyString(ByVal replyString As String, ByVal cmdName As TaskJsonParam.CmdNamesEnum) As TaskJsonParam
+    Private Function CheckReplyString(ByVal replyString As String, ByVal cmdName As TaskJsonParam.CmdNamesEnum) As TaskJsonParam
         If String.IsNullOrWhiteSpace(replyString) Then
             Return Nothing
         End If
@@ -587,7 +582,7 @@ Public Class UpdateService
         Return replyParam
     End Function
 
-    Private Overloads Sub DealFunction(ByVal replyParam As TaskJsonParam)
+    Private Sub DealFunction(ByVal replyParam As TaskJsonParam)
         Select Case replyParam.CmdName
             Case TaskJsonParam.CmdNamesEnum.GetServiceVersion
                 Call DealServiceVersion(replyParam)
@@ -595,7 +590,7 @@ Public Class UpdateService
         End Select
     End Sub
 
-    Private Overloads Sub DealServiceVersion(ByVal replyParam As TaskJsonParam)
+    Private Sub DealServiceVersion(ByVal replyParam As TaskJsonParam)
         _dsVersion = replyParam.ServiceVersion
         _dsOnline = 1
         If _uploaded Then

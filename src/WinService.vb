@@ -57,15 +57,12 @@ Public Class WinService
     ''' </summary>
     Public Shared Function GetEnumDescription(enumValue As [Enum]) As String
         Dim fieldInfo = enumValue.GetType().GetField(enumValue.ToString())
-        Dim attributes =
-                DirectCast(
-                    fieldInfo.GetCustomAttributes(GetType(DescriptionAttribute), False), _
-                            DescriptionAttribute())
+        Dim attributes = DirectCast(fieldInfo.GetCustomAttributes(GetType(DescriptionAttribute), False), DescriptionAttribute())
         If attributes.Length > 0 Then
             Return attributes(0).Description
-            Else
+        Else
             Return enumValue.ToString()
-            End If
+        End If
     End Function
 
     ''' <summary>
@@ -100,7 +97,7 @@ Public Class WinService
                 Try
                     Using service As New ServiceController(serviceName)
                         If service.Status = ServiceControllerStatus.Running Then
-                            status = ServiceStatusEnum.[Started]
+                            status = ServiceStatusEnum.Started
                         ElseIf service.Status = ServiceControllerStatus.StartPending OrElse service.Status = ServiceControllerStatus.ContinuePending Then
                             status = ServiceStatusEnum.StartPending
                         ElseIf service.Status = ServiceControllerStatus.StopPending OrElse service.Status = ServiceControllerStatus.PausePending Then
@@ -119,9 +116,8 @@ Public Class WinService
         Catch ex As Exception
             ' Reached when the service list itself can't be read; the caller gets Unknown instead
             ' of an exception.
-            Dim status = ServiceStatusEnum.Unknown
             ApplicationLog.WriteErrorLog(String.Format("Check ServicesStatus Error:{0}", ex.Message))
-            Return status
+            Return ServiceStatusEnum.Unknown
         End Try
     End Function
 
@@ -131,13 +127,13 @@ Public Class WinService
     ''' <param name="filePath"></param>
     ''' <param name="savedState"></param>
     ''' <remarks></remarks>
-    Public Shared Sub InstallService(ByVal filePath As [String], ByVal savedState As IDictionary)
+    Public Shared Sub InstallService(ByVal filePath As String, ByVal savedState As IDictionary)
         ' The installer runs in a separate AppDomain so the service assembly loads there, and
         ' unloading the domain afterwards releases it from this process.
         Dim newDomain As AppDomain = AppDomain.CreateDomain("MyDomain")
         Try
-            Dim assemblyFullName As [String] = GetType(AssemblyInstaller).Assembly.FullName
-            Dim assemblyInstallerFullName As [String] = GetType(AssemblyInstaller).FullName
+            Dim assemblyFullName As String = GetType(AssemblyInstaller).Assembly.FullName
+            Dim assemblyInstallerFullName As String = GetType(AssemblyInstaller).FullName
             ' Adds a reference to the System.Configuration.Install assembly
             Using managedInstaller = DirectCast(newDomain.CreateInstanceAndUnwrap(assemblyFullName, assemblyInstallerFullName), AssemblyInstaller)
                 ' Gives this run its own install context rather than reusing a previous one.
@@ -166,13 +162,13 @@ Public Class WinService
     ''' <param name="filePath"></param>
     ''' <param name="savedState"></param>
     ''' <remarks></remarks>
-    Public Shared Sub UnInstallService(ByVal filePath As [String], ByVal savedState As IDictionary)
+    Public Shared Sub UnInstallService(ByVal filePath As String, ByVal savedState As IDictionary)
         ' Same separate-domain pattern as InstallService, so the assembly is unloaded once the
         ' uninstall finishes.
         Dim newDomain As AppDomain = AppDomain.CreateDomain("MyDomain")
         Try
-            Dim assemblyFullName As [String] = GetType(AssemblyInstaller).Assembly.FullName
-            Dim assemblyInstallerFullName As [String] = GetType(AssemblyInstaller).FullName
+            Dim assemblyFullName As String = GetType(AssemblyInstaller).Assembly.FullName
+            Dim assemblyInstallerFullName As String = GetType(AssemblyInstaller).FullName
             ' Adds a reference to the System.Configuration.Install assembly
             Using managedInstaller = DirectCast(newDomain.CreateInstanceAndUnwrap(assemblyFullName, assemblyInstallerFullName), AssemblyInstaller)
                 managedInstaller.UseNewContext = True
